@@ -42,6 +42,14 @@ Public Enum ecft ' config data type
     CFT_CHAR = 3 ' character
 End Enum
 
+Public Enum ecfg ' config items
+    CFG_NONE = 0 ' no item
+End Enum
+
+Public Enum einfo ' file info items
+    INFO_NONE = 0 ' no item
+End Enum
+
 Public Enum byteswp ' byteswapping mode
     BO_NATIVE = 0
     BO_LOHI = 1

@@ -141,9 +141,9 @@ Friend Class pfxclibn
     Public Declare Function PclFileDef Lib "pfxlibn.dll" (ByVal fdh As Integer, ByRef ftype As Integer, ByRef cursiz As Integer, ByRef maxsiz As Integer,
                                                           ByRef nfld As Integer, ByRef reclen As Integer, ByRef flags As UInt32, ByVal comptable As IntPtr) As Integer
     Public Declare Function PclFileSet Lib "pfxlibn.dll" (ByVal fdh As Integer, ByVal size As Integer, ByVal nfld As Integer, ByVal flags As UInt32) As Integer
-    Public Declare Function PclFieldDef Lib "pfxlibn.dll" (ByVal fdh As Integer, ByVal eno As Integer, ByRef typ As eetype, ByRef len As Integer,
+    Public Declare Function PclFieldDef Lib "pfxlibn.dll" (ByVal fdh As Integer, ByVal eno As Integer, ByRef typ As etype, ByRef len As Integer,
                                                            ByRef pos As Integer, ByRef dpl As Integer, ByRef idx As Integer, ByRef rfil As Integer, ByRef rele As Integer) As Integer
-    Public Declare Function PclFieldSet Lib "pfxlibn.dll" (ByVal fdh As Integer, ByVal eno As Integer, ByVal typ As eetype, ByVal len As Integer,
+    Public Declare Function PclFieldSet Lib "pfxlibn.dll" (ByVal fdh As Integer, ByVal eno As Integer, ByVal typ As etype, ByVal len As Integer,
                                                            ByVal pos As Integer, ByVal dpl As Integer, ByVal idx As Integer, ByVal rfil As Integer, ByVal rele As Integer) As Integer
     ''' <summary>
     ''' segs and flags go across as pointers to their first element with no capacity, so both arrays

@@ -1,0 +1,81 @@
+Imports Xunit
+
+''' <summary>
+''' One test a job, behind the activation key, through the public methods of the real API.
+''' </summary>
+Public Class JobTests
+
+    Private ReadOnly Api As API
+
+    Public Sub New()
+        Reset()
+        Api = BehindKey()
+    End Sub
+
+    <Fact>
+    Public Sub BuyCreateWritesTheBuyUnderTheNextNumber()
+        Assert.Equal(API.CallReturn.RES_OK, Api.BuyCreate("JOE1", 2, 0, "PROP-77"))
+        Assert.Equal(1, Api.LastBuyTransIDCreated)
+        Assert.Equal(2, Api.LastBuyRegisterID)
+        Assert.Equal("BUY ACTIVE RESALEAI PROP-77 2 JOE1", Scalar("SELECT TransClass || ' ' || TransStatus || ' ' || XRefType || ' ' || XRefCode || ' ' || LocationID || ' ' || EntityXRefCode FROM tblTOpenHeaders WHERE TransID = @p0", 1))
+        Assert.Equal("SAVED", Scalar("SELECT AuditType FROM tblTOpenAudits WHERE TransID = @p0 AND AuditOrder = 1", 1))
+        Assert.Equal(1, Scalar("SELECT UsageCount FROM tblSysTrack WHERE FeaturePath = @p0", "DRSAPI\RESALEAI\CreatBuy"))
+        Assert.Equal("1", Scalar("SELECT ParamValue FROM tblSysParams WHERE ParamName = @p0", "\SYSTEM\COUNTERS\TRANSACTION"))
+    End Sub
+
+    <Fact>
+    Public Sub BuyFindFindsTheRefCodeInAnyCase()
+        Assert.Equal(API.CallReturn.RES_OK, Api.BuyCreate("JOE1", 2, 5, "PROP-77"))
+        Assert.Equal(API.CallReturn.RES_OK, Api.BuyFind("prop-77"))
+        Assert.Equal(Api.LastBuyTransIDCreated, Api.LastBuyFindTransID)
+        Assert.Equal(API.CallReturn.RES_NOT_FOUND_REFCODE, Api.BuyFind("PROP-78"))
+        Assert.Equal(0, Api.LastBuyFindTransID)
+        Assert.Equal(API.CallReturn.RES_BAD_REFCODE, Api.BuyFind(" "))
+    End Sub
+
+    <Fact>
+    Public Sub BuyCancelVoidsTheBuyOnce()
+        Api.BuyCreate("JOE1", 2, 0, "PROP-77")
+        Dim intTransID As Integer = Api.LastBuyTransIDCreated
+        Assert.Equal(API.CallReturn.RES_OK, Api.BuyCancel(intTransID, 2, 5))
+        Assert.Equal("VOIDSAVED", Scalar("SELECT TransVoidMode FROM tblTOpenHeaders WHERE TransID = @p0", intTransID))
+        Assert.Equal("VOIDED 5", Scalar("SELECT AuditType || ' ' || LocationID FROM tblTOpenAudits WHERE TransID = @p0 AND AuditOrder = 2", intTransID))
+        Assert.Equal(API.CallReturn.RES_VOIDED_TRANSID, Api.BuyCancel(intTransID, 2, 5))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerCreateWritesANewCustomerOnly()
+        Assert.Equal(API.CallReturn.RES_OK, Api.CustomerCreate("ANN2", "SMITH", "ANN", "555-0101", "ann@example.com", " y "))
+        Assert.Equal("SMITH ANN 555-0101 ann@example.com Y C,RESALEAI", Scalar("SELECT LNAME || ' ' || FNAME || ' ' || PH || ' ' || Unused26 || ' ' || Unused25 || ' ' || GST FROM tblCustomers WHERE CODE = @p0", "ANN2"))
+        Assert.Equal(API.CallReturn.RES_DUP_CUSTOMER, Api.CustomerCreate("ANN2", "SMITH", "ANN", "", "", ""))
+        Assert.Equal(API.CallReturn.RES_CUST_BAD_DATA, Api.CustomerCreate("BOB3", "Smith", "BOB", "", "", ""))
+        Assert.Equal("(CustomerCreate)(pvValidateField)", Api.LastErrorSource)
+    End Sub
+
+    <Fact>
+    Public Sub CustomerUpdateKeepsTheNamesOfACustomerWithAnID()
+        Assert.Equal(API.CallReturn.RES_OK, Api.CustomerUpdate("JOE1", "DOE", "JOE", "555-0102", "joe@example.com", "n"))
+        Assert.Equal("555-0102 joe@example.com N U,RESALEAI", Scalar("SELECT PH || ' ' || Unused26 || ' ' || Unused25 || ' ' || GST FROM tblCustomers WHERE CODE = @p0", "JOE1"))
+        AttachID("JOE1", "D1234")
+        Assert.Equal(API.CallReturn.RES_CUST_CANT_UPDATE, Api.CustomerUpdate("JOE1", "DOE", "JOSEPH", "", "", ""))
+        Assert.Equal(API.CallReturn.RES_OK, Api.CustomerUpdate("JOE1", "DOE", "JOE", "", "", "Y"))
+        Assert.Equal("DOE JOE Y", Scalar("SELECT LNAME || ' ' || FNAME || ' ' || Unused25 FROM tblCustomers WHERE CODE = @p0", "JOE1"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerHasAttachedIDReadsTheIDFile()
+        Assert.Equal(API.CallReturn.RES_OK, Api.CustomerHasAttachedID("JOE1"))
+        AttachID("ANN2", "D1234")
+        AttachID("JOE1", "D12")
+        Assert.Equal(API.CallReturn.RES_CUST_CANT_UPDATE, Api.CustomerHasAttachedID("JOE1"))
+    End Sub
+
+    <Fact>
+    Public Sub DisconnectTORVILIOEndsTheSession()
+        Assert.Equal(API.CallReturn.RES_OK, Api.DisconnectTORVILIO())
+        Assert.Equal(API.CallReturn.RES_NOT_INITIALIZED, Api.BuyFind("PROP-77"))
+        Assert.Equal(API.CallReturn.RES_NOT_INITIALIZED, Api.CustomerHasAttachedID("JOE1"))
+        Assert.Equal(API.CallReturn.RES_NOT_INITIALIZED, Api.DisconnectTORVILIO())
+    End Sub
+
+End Class
