@@ -271,6 +271,8 @@ Public Class API
     Public ReadOnly Property LastErrorText() As String
         Get
             Dim LRes As CallReturn
+            ' a copy, so that reading the text leaves the stored detail as it is
+            Dim mstrLastErrorExtraDesc As String = Me.mstrLastErrorExtraDesc
 
             ' this is version 2, the "older" version printed out a message for each error
             ' this proc allows for better use of the passed in LastErrorExtraDesc 
@@ -845,11 +847,11 @@ Public Class API
 
             RResult = pvValidateCustomer(CustCode, False, False, mstrLastErrorExtraDesc)
             If RResult = CallReturn.RES_DUP_CUSTOMER Then
-                mLastErrorSource = mLastErrorSource & "(pvValidateRefCode)"
+                mLastErrorSource = mLastErrorSource & "(pvValidateCustomer)"
                 mLastError = RResult
                 Err.Raise(mLastError, , mstrLastErrorExtraDesc)
             ElseIf RResult <> CallReturn.RES_OK Then
-                mLastErrorSource = mLastErrorSource & "(pvValidateRefCode)"
+                mLastErrorSource = mLastErrorSource & "(pvValidateCustomer)"
                 mLastError = RResult
                 Err.Raise(mLastError, , mstrLastErrorExtraDesc)
             End If
@@ -970,11 +972,11 @@ Public Class API
 
             RResult = pvValidateCustomer(CustCode, True, False, mstrLastErrorExtraDesc)
             If RResult = CallReturn.RES_DUP_CUSTOMER Then
-                mLastErrorSource = mLastErrorSource & "(pvValidateRefCode)"
+                mLastErrorSource = mLastErrorSource & "(pvValidateCustomer)"
                 mLastError = RResult
                 Err.Raise(mLastError, , mstrLastErrorExtraDesc)
             ElseIf RResult <> CallReturn.RES_OK Then
-                mLastErrorSource = mLastErrorSource & "(pvValidateRefCode)"
+                mLastErrorSource = mLastErrorSource & "(pvValidateCustomer)"
                 mLastError = RResult
                 Err.Raise(mLastError, , mstrLastErrorExtraDesc)
             End If
@@ -1102,7 +1104,7 @@ Public Class API
 
             RResult = pvValidateCustomer(CustCode, True, False, mstrLastErrorExtraDesc)
             If RResult <> CallReturn.RES_OK Then
-                mLastErrorSource = mLastErrorSource & "(pvValidateRefCode)"
+                mLastErrorSource = mLastErrorSource & "(pvValidateCustomer)"
                 mLastError = RResult
                 Err.Raise(mLastError, , mstrLastErrorExtraDesc)
             End If
@@ -2184,7 +2186,7 @@ Public Class API
     Private Function pvCheckForID(ByVal strCustID As String, ByVal intMinDLLengh As Integer, ByRef strErr As String) As CallReturn
         Dim Handle As Integer, Res As Integer
         Dim FName As String = "GNDL#"
-        Dim strDLData As New System.Text.StringBuilder
+        Dim strDLData As New System.Text.StringBuilder(21) ' room for the whole field before the call, as pfxclibn asks
         Dim strDL As String = ""
 
         Try

@@ -64,10 +64,12 @@ Public Class JobTests
 
     <Fact>
     Public Sub CustomerHasAttachedIDReadsTheIDFile()
+        Scalar("INSERT INTO tblCustomers (CODE, LNAME, FNAME) VALUES (@p0, 'SMITH', 'ANN')", "ANN2")
         Assert.Equal(API.CallReturn.RES_OK, Api.CustomerHasAttachedID("JOE1"))
-        AttachID("ANN2", "D1234")
-        AttachID("JOE1", "D12")
-        Assert.Equal(API.CallReturn.RES_CUST_CANT_UPDATE, Api.CustomerHasAttachedID("JOE1"))
+        AttachID("ANN2", "A12")
+        AttachID("JOE1", "AB")
+        Assert.Equal(API.CallReturn.RES_CUST_CANT_UPDATE, Api.CustomerHasAttachedID("ANN2"))
+        Assert.Equal(API.CallReturn.RES_OK, Api.CustomerHasAttachedID("JOE1"))
     End Sub
 
     <Fact>
@@ -76,6 +78,42 @@ Public Class JobTests
         Assert.Equal(API.CallReturn.RES_NOT_INITIALIZED, Api.BuyFind("PROP-77"))
         Assert.Equal(API.CallReturn.RES_NOT_INITIALIZED, Api.CustomerHasAttachedID("JOE1"))
         Assert.Equal(API.CallReturn.RES_NOT_INITIALIZED, Api.DisconnectTORVILIO())
+    End Sub
+
+    <Fact>
+    Public Sub MaintenanceIsReportedAndForcesADisconnect()
+        Scalar("INSERT INTO tblSysParams (ParamName, ParamValue) VALUES (@p0, '10')", MAINT_PARAM)
+        Assert.Equal(API.CallReturn.RES_TORVILIO_MAINT_REQUESTED, Api.BuyFind("PROP-77"))
+        Assert.Equal(API.TORVILIOStateValues.RequestDisconnect, Api.TORVILIOState)
+        Scalar("UPDATE tblSysParams SET ParamValue = '11' WHERE ParamName = @p0", MAINT_PARAM)
+        Assert.Equal(API.CallReturn.RES_TORVILIO_UNAVAILABLE, Api.CustomerCreate("ANN2", "SMITH", "ANN", "", "", ""))
+        Assert.Equal(API.TORVILIOStateValues.TORVILIOUnavailable, Api.TORVILIOState)
+        Scalar("DELETE FROM tblSysParams WHERE ParamName = @p0", MAINT_PARAM)
+        Assert.Equal(API.CallReturn.RES_NOT_INITIALIZED, Api.BuyFind("PROP-77"))
+    End Sub
+
+    <Fact>
+    Public Sub AClosedDayStopsBuysButNotCustomers()
+        Scalar("UPDATE tblAccDayClose SET Status = 'C'")
+        Assert.Equal(API.CallReturn.RES_DAY_IS_CLOSED, Api.BuyCreate("JOE1", 2, 0, "PROP-77"))
+        Assert.Equal(API.TORVILIOStateValues.DayIsClosed, Api.TORVILIOState)
+        Assert.Equal("(BuyCreate)(pvPerCallRefresh)", Api.LastErrorSource)
+        Assert.Equal(API.CallReturn.RES_OK, Api.CustomerCreate("ANN2", "SMITH", "ANN", "", "", ""))
+    End Sub
+
+    <Fact>
+    Public Sub ErrorsNameTheirFailure()
+        Assert.Equal(API.CallReturn.RES_BAD_USER, Api.BuyCreate("JOE1", 3, 0, "PROP-77"))
+        Assert.Equal(API.CallReturn.RES_BAD_USER, Api.LastError)
+        Assert.Equal("(BuyCreate)(pvValidateUser)", Api.LastErrorSource)
+        Assert.Equal("User ID doesn't exist, or is deleted or disabled (User disabled)", Api.LastErrorText)
+        Assert.Equal("User ID doesn't exist, or is deleted or disabled (User disabled)", Api.LastErrorText)
+        Assert.Equal(API.CallReturn.RES_NO_CUSTOMER, Api.CustomerUpdate("ANN2", "SMITH", "ANN", "", "", ""))
+        Assert.Equal("(CustomerUpdate)(pvValidateCustomer)", Api.LastErrorSource)
+        Assert.Equal("Customer code doesn't exist (Customer not found)", Api.LastErrorText)
+        Assert.Equal(API.CallReturn.RES_OK, Api.CustomerHasAttachedID("JOE1"))
+        Assert.Equal(API.CallReturn.RES_OK, Api.LastError)
+        Assert.Equal("", Api.LastErrorText)
     End Sub
 
 End Class
