@@ -13,6 +13,7 @@ Friend Module Store
 
     Public Const BUILD_PARAM As String = "\SYSTEM\UPDATES\INSTALLED\REPORTED\USETVER\BUILD"
     Public Const MAINT_PARAM As String = "\STATIC\SYSRULES\MAINTENANCE"
+    Public Const STARTUP_PARAM As String = "\SYSTEM\UPDATES\STARTUP\STATE"
 
     Public Function Scalar(ByVal strSQL As String, ParamArray Values() As Object) As Object
         Using Conn As New NpgsqlConnection("Host=localhost;Username=postgres;Database=TORVILIO")
@@ -37,13 +38,13 @@ Friend Module Store
     Public Sub Reset()
         Scalar("DELETE FROM tblSecUsers; DELETE FROM tblAccDayClose; DELETE FROM tblAccRegClose; DELETE FROM tblCustomers;" &
                "DELETE FROM tblTOpenHeaders; DELETE FROM tblTOpenAudits; DELETE FROM tblTOpenDetails; DELETE FROM tblSysTrack;" &
-               "DELETE FROM tblSysParams WHERE ParamName = @p0; UPDATE tblSysParams SET ParamValue = '0' WHERE ParamName = @p1;" &
+               "DELETE FROM tblSysParams WHERE ParamName IN (@p0, @p3); UPDATE tblSysParams SET ParamValue = '0' WHERE ParamName = @p1;" &
                "UPDATE tblSysParams SET ParamValue = '8.20000' WHERE ParamName = @p2;" &
                "INSERT INTO tblSecUsers (UserID, Disabled, Deleted, AdminFlag) VALUES (2, false, false, 0), (3, true, false, 0), (4, false, true, 0), (5, false, false, 1);" &
                "INSERT INTO tblAccDayClose (BusDate, Status) VALUES (current_date, 'O');" &
                "INSERT INTO tblAccRegClose (BusDate, CASHIER, CLOSETIME) VALUES (current_date, 2, ''), (current_date, 5, ''), (current_date, 7, '18:00');" &
                "INSERT INTO tblCustomers (CODE, LNAME, FNAME) VALUES ('JOE1', 'DOE', 'JOE')",
-               MAINT_PARAM, "\SYSTEM\COUNTERS\TRANSACTION", BUILD_PARAM)
+               MAINT_PARAM, "\SYSTEM\COUNTERS\TRANSACTION", BUILD_PARAM, STARTUP_PARAM)
         File.WriteAllText(Path.Combine(DataPath(), "GNDL#"), "")
     End Sub
 
