@@ -27,7 +27,7 @@ Friend Class clsDB
     End Property
 
     ''' <summary>
-    ''' The PFX data folder, read once a connection from the SYSPARAM_DATA_PATH sysparam.
+    ''' The PFX data folder, read once for each connection from the SYSPARAM_DATA_PATH sysparam.
     ''' </summary>
     Public ReadOnly Property DataPath As String
         Get
