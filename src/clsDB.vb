@@ -134,6 +134,7 @@ Friend Class clsDB
         For Each strName As String In names
             If strName = "" OrElse Not mLocks.TryGetValue(strName, Handle) Then Continue For
             mLocks.Remove(strName)
+            ' Or, not OrElse: the file is closed and freed even when a step before fails
             If PFXClib.pfxclibn.PclUnlock(Handle) <> 0 Or PFXClib.pfxclibn.PclClose(Handle) <> 0 Or PFXClib.pfxclibn.PclFreeFile(Handle) <> 0 Then
                 PFXUnlockTables = False
                 ErrMsg = "Error unlocking PFX File:" & strName

@@ -6,7 +6,7 @@ Imports Npgsql
 
 ''' <summary>
 ''' Opens the engine's connection; Server and Database of the Pervasive connection string name
-''' the PostgreSQL host and database.
+''' the PostgreSQL host and database, which the server's own user postgres opens.
 ''' </summary>
 Public Class PsqlConnection
 
