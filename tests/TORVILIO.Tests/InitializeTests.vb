@@ -7,10 +7,6 @@ Public Class InitializeTests
     ' well formed, but no store's key
     Private ReadOnly mstrOtherKey As String = New String("A"c, 80)
 
-    Public Sub New()
-        Reset()
-    End Sub
-
     <Fact>
     Public Sub KeyOfWrongLengthIsRefused()
         Dim Api As New API()
@@ -30,6 +26,7 @@ Public Class InitializeTests
 
     <Fact>
     Public Sub KeyOfAnotherStoreIsRefusedAfterTheVersionChecks()
+        Reset()
         Dim Api As New API()
         Assert.Equal(API.CallReturn.RES_BAD_ACTIVATION_CODE, Api.Initialize(mstrOtherKey))
         Assert.Equal("Bad component action code (bad key : data did not match)", Api.LastErrorText)
@@ -39,6 +36,7 @@ Public Class InitializeTests
 
     <Fact>
     Public Sub OldTORVILIOVersionIsUnavailable()
+        Reset()
         Scalar("UPDATE tblSysParams SET ParamValue = '8.10000' WHERE ParamName = @p0", BUILD_PARAM)
         Dim Api As New API()
         Assert.Equal(API.CallReturn.RES_TORVILIO_UNAVAILABLE, Api.Initialize(mstrOtherKey))
@@ -47,6 +45,7 @@ Public Class InitializeTests
 
     <Fact>
     Public Sub NoDatabaseIsABadConnection()
+        Reset()
         Dim strDBName As String = Registry.GetValue(REGKEY, "DBName", "")
         Registry.SetValue(REGKEY, "DBName", "NOSUCHDB")
         Try
