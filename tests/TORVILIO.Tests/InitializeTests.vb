@@ -45,7 +45,6 @@ Public Class InitializeTests
 
     <Fact>
     Public Sub NoDatabaseIsABadConnection()
-        Reset()
         Dim strDBName As String = Registry.GetValue(REGKEY, "DBName", "")
         Registry.SetValue(REGKEY, "DBName", "NOSUCHDB")
         Try
