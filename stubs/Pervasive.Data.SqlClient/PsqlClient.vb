@@ -21,8 +21,8 @@ Public Class PsqlConnection
             Dim intEq As Integer = strPart.IndexOf("="c)
             If intEq < 0 Then Continue For
             Select Case strPart.Substring(0, intEq).Trim().ToUpperInvariant()
-                Case "SERVER", "SERVERNAME" : Builder.Host = strPart.Substring(intEq + 1).Trim()
-                Case "DATABASE", "SERVERDSN" : Builder.Database = strPart.Substring(intEq + 1).Trim()
+                Case "SERVER" : Builder.Host = strPart.Substring(intEq + 1).Trim()
+                Case "DATABASE" : Builder.Database = strPart.Substring(intEq + 1).Trim()
             End Select
         Next
         mConn = New NpgsqlConnection(Builder.ConnectionString)
