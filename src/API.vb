@@ -857,7 +857,7 @@ Public Class API
             End If
 
             ' TRIM the input values                     
-            LastName = LastName.Trim()
+            LastName = Trim(LastName)
             ' Names use the upper-case description charset, so lower-case letters are rejected.
             ' Lengths count after trimming: 1 to 36 for LastName and 1 to 30 for FirstName.
             If pvValidateField(LastName, False, Me.CharsetListNDESCUL, 1, 36, mstrLastErrorExtraDesc) = False Then
@@ -867,7 +867,7 @@ Public Class API
                 Err.Raise(mLastError, , "LastName:" & mstrLastErrorExtraDesc)
             End If
 
-            FirstName = FirstName.Trim()
+            FirstName = Trim(FirstName)
             If pvValidateField(FirstName, False, Me.CharsetListNDESCUL, 1, 30, mstrLastErrorExtraDesc) = False Then
                 mLastErrorSource = mLastErrorSource & "(pvValidateField)"
                 RResult = CallReturn.RES_CUST_BAD_DATA
@@ -883,7 +883,7 @@ Public Class API
                 mLastError = CallReturn.RES_CUST_BAD_DATA
                 Err.Raise(mLastError, , "Phone:" & mstrLastErrorExtraDesc)
             End If
-            Email = Email.Trim()
+            Email = Trim(Email)
             ' Email is the only field here that allows lower-case letters. It may be up to 80
             ' characters or empty.
             If pvValidateField(Email, True, Me.CharsetListNDESCL, 0, 80, mstrLastErrorExtraDesc) = False Then
@@ -894,7 +894,7 @@ Public Class API
             End If
             ' Upper-cased before the check, so "y" is accepted and stored as "Y". Only "Y", "N" or
             ' empty pass.
-            Loyalty = Loyalty.Trim.ToUpper
+            Loyalty = Trim(Loyalty).ToUpper
             If pvValidateField(Loyalty, True, "YN", 0, 1, mstrLastErrorExtraDesc) = False Then
                 mLastErrorSource = mLastErrorSource & "(pvValidateField)"
                 RResult = CallReturn.RES_CUST_BAD_DATA
@@ -982,7 +982,7 @@ Public Class API
             End If
 
             ' TRIM the input values
-            LastName = LastName.Trim()
+            LastName = Trim(LastName)
             If pvValidateField(LastName, False, Me.CharsetListNDESCUL, 1, 36, mstrLastErrorExtraDesc) = False Then
                 mLastErrorSource = mLastErrorSource & "(pvValidateField)"
                 RResult = CallReturn.RES_CUST_BAD_DATA
@@ -990,7 +990,7 @@ Public Class API
                 Err.Raise(mLastError, , "LastName:" & mstrLastErrorExtraDesc)
             End If
 
-            FirstName = FirstName.Trim()
+            FirstName = Trim(FirstName)
             If pvValidateField(FirstName, False, Me.CharsetListNDESCUL, 1, 30, mstrLastErrorExtraDesc) = False Then
                 mLastErrorSource = mLastErrorSource & "(pvValidateField)"
                 RResult = CallReturn.RES_CUST_BAD_DATA
@@ -1022,14 +1022,14 @@ Public Class API
                 mLastError = CallReturn.RES_CUST_BAD_DATA
                 Err.Raise(mLastError, , "Phone:" & mstrLastErrorExtraDesc)
             End If
-            Email = Email.Trim()
+            Email = Trim(Email)
             If pvValidateField(Email, True, Me.CharsetListNDESCL, 0, 80, mstrLastErrorExtraDesc) = False Then
                 mLastErrorSource = mLastErrorSource & "(pvValidateField)"
                 RResult = CallReturn.RES_CUST_BAD_DATA
                 mLastError = CallReturn.RES_CUST_BAD_DATA
                 Err.Raise(mLastError, , "Email:" & mstrLastErrorExtraDesc)
             End If
-            Loyalty = Loyalty.Trim.ToUpper
+            Loyalty = Trim(Loyalty).ToUpper
             If pvValidateField(Loyalty, True, "YN", 0, 1, mstrLastErrorExtraDesc) = False Then
                 mLastErrorSource = mLastErrorSource & "(pvValidateField)"
                 RResult = CallReturn.RES_CUST_BAD_DATA
@@ -2184,7 +2184,7 @@ Public Class API
     ''' <returns>RES_OK - if attached ID information is not found or can-not-be-found
     ''' RES_CUST_CANT_UPDATE if attached / or deleted (not distinguished) RES_FAILED - Ahh network or owl data error</returns>
     Private Function pvCheckForID(ByVal strCustID As String, ByVal intMinDLLengh As Integer, ByRef strErr As String) As CallReturn
-        Dim Handle As Integer, Res As Integer
+        Dim Handle As Integer = -1, Res As Integer
         Dim FName As String = "GNDL#"
         Dim strDLData As New System.Text.StringBuilder(21) ' room for the whole field before the call, as pfxclibn asks
         Dim strDL As String = ""
@@ -2272,6 +2272,12 @@ Public Class API
             ' <-- catch the exception
             pvCheckForID = CallReturn.RES_FAILED
             strErr = Excep.Message
+            ' whatever step failed, the file is unlocked, closed and its handle freed, results ignored
+            If Handle <> -1 Then
+                PFXClib.pfxclibn.PclUnlock(Handle)
+                PFXClib.pfxclibn.PclClose(Handle)
+                PFXClib.pfxclibn.PclFreeFile(Handle)
+            End If
         End Try
 
     End Function
@@ -2389,7 +2395,7 @@ Public Class API
                 ' Matches on the exact code, so a code with no row is not changed. GST becomes
                 ' "U," followed by the company name.
                 Sql(0) = "UPDATE tblCustomers SET LNAME = '" & strLastName & "',FNAME = '" & strFirstName & "',PH = '" & strPhone & "',Unused26 = '" & strEmail & "',Unused25 = '" & strLoyalty & "',GST = 'U," & mstrCompanyName & "' WHERE CODE = '" & strCustCode & "'"
-                Sql(1) = pvGetSysTrackSQL("DRSAPI\" & mstrCompanyName & "\CustomerCreate")
+                Sql(1) = pvGetSysTrackSQL("DRSAPI\" & mstrCompanyName & "\CustomerUpdate")
 
                 If mDB.ExecuteSQL(Sql, Nothing) = True Then
                     Res = CallReturn.RES_OK

@@ -193,9 +193,9 @@ Friend Class ClassSysParms
         strValue = Replace(strValue, "'", "''")
 
 
-        ' Only an OK read takes the UPDATE path. NotFound, InvalidNull (an existing empty value)
-        ' and ErrorConditon all lead to the INSERT.
-        If GetValue(strName, currentValue) = SysParamResults.OK Then
+        ' Only NotFound leads to the INSERT. OK, InvalidNull (an existing empty value) and
+        ' ErrorConditon take the UPDATE path.
+        If GetValue(strName, currentValue) <> SysParamResults.NotFound Then
             Sql(0) = "UPDATE tblSysParams " & _
                      "   SET ParamValue = '" & strValue & "', " & _
                      "       ModifiedBy = " & curUser & ", " & _
@@ -312,6 +312,7 @@ Friend Class ClassSysParms
                 Else
                     ' -- build an array of all of our specific params, this reduces reading thru the table. 
                     ReDim strArray(intArrayMaxIndex)
+                    MyRdr.Close()
                     strSQL = "SELECT ParamName FROM tblSysParams WHERE ParamName like '" & Replace(Replace(strNamePrefix, "\", "\\"), "'", "''") & "%'"
                     If oDBAccess.DBGetDataReader(strSQL, MyRdr) Then
                         intCount = 0
@@ -376,6 +377,7 @@ Friend Class ClassSysParms
         Dim curUser As String
 
         calledBy = "(ClassSysParms.GetNextCounter)"
+        strParamName = UCase(strParamName)
         currentValue = ""
         curUser = CStr(CInt(SysParamCallReturn.call_Success))
         nowString = Now().ToString("yyyy-MM-dd HH:mm:ss.FFF")

@@ -48,6 +48,7 @@ Public Class JobTests
         Assert.Equal(API.CallReturn.RES_OK, Api.CustomerCreate("ANN2", "SMITH", "ANN", "555-0101", "ann@example.com", " y "))
         Assert.Equal("SMITH ANN 555-0101 ann@example.com Y C,RESALEAI", Scalar("SELECT LNAME || ' ' || FNAME || ' ' || PH || ' ' || Unused26 || ' ' || Unused25 || ' ' || GST FROM tblCustomers WHERE CODE = @p0", "ANN2"))
         Assert.Equal(API.CallReturn.RES_DUP_CUSTOMER, Api.CustomerCreate("ANN2", "SMITH", "ANN", "", "", ""))
+        Assert.Equal(API.CallReturn.RES_OK, Api.CustomerCreate("CAL4", "JONES", "CAL", Nothing, Nothing, Nothing))
         Assert.Equal(API.CallReturn.RES_CUST_BAD_DATA, Api.CustomerCreate("BOB3", "Smith", "BOB", "", "", ""))
         Assert.Equal("(CustomerCreate)(pvValidateField)", Api.LastErrorSource)
     End Sub
@@ -56,6 +57,7 @@ Public Class JobTests
     Public Sub CustomerUpdateKeepsTheNamesOfACustomerWithAnID()
         Assert.Equal(API.CallReturn.RES_OK, Api.CustomerUpdate("JOE1", "DOE", "JOE", "555-0102", "joe@example.com", "n"))
         Assert.Equal("555-0102 joe@example.com N U,RESALEAI", Scalar("SELECT PH || ' ' || Unused26 || ' ' || Unused25 || ' ' || GST FROM tblCustomers WHERE CODE = @p0", "JOE1"))
+        Assert.Equal(API.CallReturn.RES_OK, Api.CustomerUpdate("JOE1", "DOE", "JOE", Nothing, Nothing, Nothing))
         AttachID("JOE1", "D1234")
         Assert.Equal(API.CallReturn.RES_CUST_CANT_UPDATE, Api.CustomerUpdate("JOE1", "DOE", "JOSEPH", "", "", ""))
         Assert.Equal(API.CallReturn.RES_OK, Api.CustomerUpdate("JOE1", "DOE", "JOE", "", "", "Y"))
@@ -69,6 +71,13 @@ Public Class JobTests
         AttachID("ANN2", "A12")
         AttachID("JOE1", "AB")
         Assert.Equal(API.CallReturn.RES_CUST_CANT_UPDATE, Api.CustomerHasAttachedID("ANN2"))
+        Assert.Equal(API.CallReturn.RES_OK, Api.CustomerHasAttachedID("JOE1"))
+        ' Each failed read must free its PFX handle, or the native library runs out of them.
+        IO.File.Delete(IO.Path.Combine(DataPath(), "GNDL#"))
+        For intCall As Integer = 1 To 64
+            Assert.Equal(API.CallReturn.RES_FAILED, Api.CustomerHasAttachedID("JOE1"))
+        Next
+        AttachID("JOE1", "AB")
         Assert.Equal(API.CallReturn.RES_OK, Api.CustomerHasAttachedID("JOE1"))
     End Sub
 

@@ -124,4 +124,20 @@ Public Class RuleTests
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tblSysTrack"))
     End Sub
 
+    <Fact>
+    Public Sub SysParamsWriteTheRowTheyRead()
+        Dim DB As New clsDB
+        Assert.True(DB.DBConnect("TORVILIO", "localhost"))
+        Dim SysParms As New ClassSysParms With {.oDBAccess = DB}
+        Dim intNextValue As Integer
+        Assert.Equal(ClassSysParms.SysParamResults.OK, SysParms.GetNextCounter("\System\Counters\Transaction", intNextValue))
+        Assert.Equal(1, intNextValue)
+        Assert.Equal(ClassSysParms.SysParamResults.OK, SysParms.GetNextCounter("\SYSTEM\COUNTERS\TRANSACTION", intNextValue))
+        Assert.Equal(2, intNextValue)
+        Scalar("INSERT INTO tblSysParams (ParamName, ParamValue) VALUES (@p0, '')", MAINT_PARAM)
+        Assert.Equal(ClassSysParms.SysParamResults.OK, SysParms.AddUpdateParam(MAINT_PARAM, "0", "N"))
+        Assert.Equal("0", Scalar("SELECT ParamValue FROM tblSysParams WHERE ParamName = @p0", MAINT_PARAM))
+        DB.DBDisconnect()
+    End Sub
+
 End Class
