@@ -1110,7 +1110,7 @@ Public Class API
             End If
 
             ' check all the ID files now for an attached ID'
-            RResult = pvCheckForID(CustCode, 3, mstrLastErrorExtraDesc)
+            RResult = pvCheckForID(CustCode, DL_MIN_LEN, mstrLastErrorExtraDesc)
             Select Case RResult
                 ' Both results are ordinary answers and are returned as they are; only other
                 ' results are raised.
@@ -1240,7 +1240,7 @@ Public Class API
         Try
             ' An unreadable or too-old TORVILIO version makes Initialize return RES_TORVILIO_UNAVAILABLE.
             ' mTORVILIOVersion is set only when the check passes.
-            If mSysParm.GetValue("\SYSTEM\UPDATES\INSTALLED\REPORTED\USETVER\BUILD", strTORVILIO_VER_DB) <> ClassSysParms.SysParamResults.OK Then
+            If mSysParm.GetValue(SYSPARAM_BUILD, strTORVILIO_VER_DB) <> ClassSysParms.SysParamResults.OK Then
                 pvCheckTORVILIOVersion = CallReturn.RES_FAILED
                 strErr = "Error getting TORVILIO Version check sysparam"
             Else
@@ -1273,7 +1273,7 @@ Public Class API
 
         Dim strTemp As String = ""
         Try
-            If mSysParm.GetValue("\SYSTEM\PATHS\DATA", strTemp) <> ClassSysParms.SysParamResults.OK Then
+            If mSysParm.GetValue(SYSPARAM_DATA_PATH, strTemp) <> ClassSysParms.SysParamResults.OK Then
                 pvGetPVSDataPath = CallReturn.RES_FAILED
                 strErr = "Error getting TORVILIO DATA path"
             Else
@@ -1352,7 +1352,7 @@ Public Class API
             End If
 
             If pvGetTORVILIOMaintenanceStatus(CurrentMode, strErr) <> CallReturn.RES_OK Then
-                Err.Raise(999, , "(pvGetTORVILIOMaintenanceStatus) failed" & strErr)
+                Err.Raise(CallReturn.RES_FAILED, , "(pvGetTORVILIOMaintenanceStatus) failed" & strErr)
             End If
 
             Select Case CurrentMode
@@ -1375,7 +1375,7 @@ Public Class API
                     mTORVILIOBusinessDay = pvGetCurrentBusnissDay()
 
                     If pvGetDayCloseState(CurrentDayClose, strErr) <> CallReturn.RES_OK Then
-                        Err.Raise(999, , "(pvGetDayCloseState) failed" & strErr)
+                        Err.Raise(CallReturn.RES_FAILED, , "(pvGetDayCloseState) failed" & strErr)
                     End If
 
                     If CurrentDayClose <> DayCloseValues.DayIsOpen Then mTORVILIOState = TORVILIOStateValues.DayIsClosed
@@ -1413,7 +1413,7 @@ Public Class API
             ' Defaults to Normal, so a missing sysparam means no maintenance rather than an error.
             CurrentMode = TORVILIOMaintValues.Normal
             ' must have a value'
-            If mSysParm.GetValue("\SYSTEM\UPDATES\STARTUP\STATE", strSP) = ClassSysParms.SysParamResults.OK Then
+            If mSysParm.GetValue(SYSPARM_UPDATES_STARTUP_STATE, strSP) = ClassSysParms.SysParamResults.OK Then
                 If UCase(strSP) = "UPDATING" Then
                     CurrentMode = TORVILIOMaintValues.IsUpdating
                     Return CallReturn.RES_OK
@@ -1423,7 +1423,7 @@ Public Class API
             ' Worked values: a missing or blank setting, "0" or "-3" leave Normal. "1" to "10" ask
             ' callers to disconnect, and "11" and up make the TORVILIO unavailable. Non-numeric text
             ' fails the call.
-            If mSysParm.GetValue("\STATIC\SYSRULES\MAINTENANCE", strSP) = ClassSysParms.SysParamResults.OK Then
+            If mSysParm.GetValue(SYSPARM_MAINT, strSP) = ClassSysParms.SysParamResults.OK Then
                 If strSP <> "" Then
                     ' must be a number if used'
                     If IsNumeric(strSP) = True Then
@@ -1441,7 +1441,7 @@ Public Class API
                             Return CallReturn.RES_OK
                         End If
                     Else
-                        Err.Raise(999, , "Sysparam error: value must be numeric\STATIC\SYSRULES\MAINTENANCE")
+                        Err.Raise(CallReturn.RES_FAILED, , "Sysparam error: value must be numeric\STATIC\SYSRULES\MAINTENANCE")
                     End If
                 End If
             End If
@@ -1598,7 +1598,7 @@ Public Class API
             For X = 1 To lngLen
                 CurChar = Mid$(strValue, X, 1)
                 If InStr(strCharSet, CurChar) = 0 Then
-                    Err.Raise(999, , "Char '" & CurChar & "' is invalid for this field ")
+                    Err.Raise(CallReturn.RES_FAILED, , "Char '" & CurChar & "' is invalid for this field ")
                 End If
             Next X
             Return True
@@ -1826,7 +1826,7 @@ Public Class API
                         ' The rules run in this order, and the first that fails sets the code: the
                         ' class must be BUY, the company must match this key, the transaction must
                         ' not be in use, it must be ACTIVE, and it must not already be voided.
-                        If dbReader("TransClass").ToString.Trim <> "BUY" Then
+                        If dbReader("TransClass").ToString.Trim <> TRXCLASS_BUY Then
                             strErr = "Transaction must be a BUY"
                             Return CallReturn.RES_NOTALLOWED_TRANSID
                         ElseIf dbReader("XRefType").ToString.Trim <> mstrCompanyName Then
@@ -1835,7 +1835,7 @@ Public Class API
                         ElseIf dbReader("InUse") Then
                             strErr = "Transaction InUse"
                             Return CallReturn.RES_USED_TRANSID
-                        ElseIf dbReader("TransStatus").ToString.Trim <> "ACTIVE" Then
+                        ElseIf dbReader("TransStatus").ToString.Trim <> TRXSTATUS_OPEN Then
                             strErr = "Transaction not ACTIVE"
                             Return CallReturn.RES_USED_TRANSID
                         ElseIf dbReader("TransVoidMode").ToString.Trim <> "" Then
@@ -2006,7 +2006,7 @@ Public Class API
                 ' intNewTransID refers straight to mLastBuyTransIDCreated. Whatever the counter
                 ' call writes there stays in LastBuyTransIDCreated, even if the inserts below
                 ' fail.
-                If mSysParm.GetNextCounter("\SYSTEM\COUNTERS\TRANSACTION", intNewTransID) = ClassSysParms.SysParamResults.OK Then
+                If mSysParm.GetNextCounter(SYSPARM_BUY_TRX_COUNTER, intNewTransID) = ClassSysParms.SysParamResults.OK Then
 
                     ' OpenDay and ActionDay take the business day, while Created and Modified take
                     ' the wall clock. InUse 0 and status ACTIVE are what pvValidateTransIDToVoid
@@ -2184,7 +2184,7 @@ Public Class API
     ''' <returns>RES_OK - if attached ID information is not found or can-not-be-found
     ''' RES_CUST_CANT_UPDATE if attached / or deleted (not distinguished) RES_FAILED - Ahh network or owl data error</returns>
     Private Function pvCheckForID(ByVal strCustID As String, ByVal intMinDLLengh As Integer, ByRef strErr As String) As CallReturn
-        Dim Handle As Integer = -1, Res As Integer
+        Dim Handle As Integer = PFXClib.pfxclibn.ERROR, Res As Integer
         Dim FName As String = "GNDL#"
         Dim strDLData As New System.Text.StringBuilder(21) ' room for the whole field before the call, as pfxclibn asks
         Dim strDL As String = ""
@@ -2194,48 +2194,48 @@ Public Class API
             strDLData.Append(Space(21))
 
             Handle = PFXClib.pfxclibn.PclAllocFile(0)
-            If Handle = -1 Then
-                Err.Raise(999, , "Error Allocating PFX Handle")
+            If Handle = PFXClib.pfxclibn.ERROR Then
+                Err.Raise(CallReturn.RES_FAILED, , "Error Allocating PFX Handle")
             End If
 
             ' The file is opened from the connection's DataPath, not from mstrPVSDataPath.
             Res = PFXClib.pfxclibn.PclOpen(Handle, mDB.DataPath & "\" & FName, 0)
-            If Res <> 0 Then
-                Err.Raise(999, , "Error Opening PFX File:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
+            If Res <> PFXClib.pfxclibn.OK Then
+                Err.Raise(CallReturn.RES_FAILED, , "Error Opening PFX File:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
             End If
 
             Res = PFXClib.pfxclibn.PclLock(Handle)
-            If Res <> 0 Then
-                Err.Raise(999, , "Error locking PFX File:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
+            If Res <> PFXClib.pfxclibn.OK Then
+                Err.Raise(CallReturn.RES_FAILED, , "Error locking PFX File:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
             End If
 
 
             Res = PFXClib.pfxclibn.PclClear(Handle)
-            If Res <> 0 Then
-                Err.Raise(999, , "Error clearing PFX File buffer:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
+            If Res <> PFXClib.pfxclibn.OK Then
+                Err.Raise(CallReturn.RES_FAILED, , "Error clearing PFX File buffer:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
             End If
 
             ' fill CustCode, this will ALWAYS be the INDEX 1 key (lookup field)
             Res = PFXClib.pfxclibn.PclPutField(Handle, 1, strCustID)
-            If Res <> 0 Then
-                Err.Raise(999, , "Error filling field buffer value:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
+            If Res <> PFXClib.pfxclibn.OK Then
+                Err.Raise(CallReturn.RES_FAILED, , "Error filling field buffer value:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
             End If
 
             ' fill CustCode, this will ALWAYS be the INDEX 1 key (lookup field)
             Res = PFXClib.pfxclibn.PclPutField(Handle, 1, strCustID)
-            If Res <> 0 Then
-                Err.Raise(999, , "Error filling field buffer value:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
+            If Res <> PFXClib.pfxclibn.OK Then
+                Err.Raise(CallReturn.RES_FAILED, , "Error filling field buffer value:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
             End If
 
             ' 0 means a record exists for this customer, 25 is treated as no record, and anything
             ' else is an error.
             Res = PFXClib.pfxclibn.PclFind(Handle, PFXClib.erelop.EQ, PFXClib.ekeyno.INDEX_1)
             Select Case Res
-                Case 0
+                Case PFXClib.pfxclibn.OK
                     ' got a record :  NOW actually examine the ID Data field and make the CORRECT determination'
                     Res = PFXClib.pfxclibn.PclGetField(Handle, 3, strDLData)
-                    If Res <> 0 Then
-                        Err.Raise(999, , "Error getting field (DL#) value:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
+                    If Res <> PFXClib.pfxclibn.OK Then
+                        Err.Raise(CallReturn.RES_FAILED, , "Error getting field (DL#) value:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
                     End If
                     ' Padding is trimmed first. With intMinDLLengh 3, a stored "AB" returns RES_OK
                     ' and "A12" returns RES_CUST_CANT_UPDATE.
@@ -2250,22 +2250,22 @@ Public Class API
                     pvCheckForID = CallReturn.RES_OK
                 Case Else
                     pvCheckForID = CallReturn.RES_FAILED
-                    Err.Raise(999, , "Error finding :" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
+                    Err.Raise(CallReturn.RES_FAILED, , "Error finding :" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
             End Select
 
             Res = PFXClib.pfxclibn.PclUnlock(Handle)
-            If Res <> 0 Then
-                Err.Raise(999, , "Error unlocking PFX File:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
+            If Res <> PFXClib.pfxclibn.OK Then
+                Err.Raise(CallReturn.RES_FAILED, , "Error unlocking PFX File:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
             End If
 
             Res = PFXClib.pfxclibn.PclClose(Handle)
-            If Res <> 0 Then
-                Err.Raise(999, , "Error closing PFX File:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
+            If Res <> PFXClib.pfxclibn.OK Then
+                Err.Raise(CallReturn.RES_FAILED, , "Error closing PFX File:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
             End If
 
             Res = PFXClib.pfxclibn.PclFreeFile(Handle)
-            If Res <> 0 Then
-                Err.Raise(999, , "Error freeing PFX File:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
+            If Res <> PFXClib.pfxclibn.OK Then
+                Err.Raise(CallReturn.RES_FAILED, , "Error freeing PFX File:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
             End If
 
         Catch Excep As Exception
@@ -2273,7 +2273,7 @@ Public Class API
             pvCheckForID = CallReturn.RES_FAILED
             strErr = Excep.Message
             ' whatever step failed, the file is unlocked, closed and its handle freed, results ignored
-            If Handle <> -1 Then
+            If Handle <> PFXClib.pfxclibn.ERROR Then
                 PFXClib.pfxclibn.PclUnlock(Handle)
                 PFXClib.pfxclibn.PclClose(Handle)
                 PFXClib.pfxclibn.PclFreeFile(Handle)

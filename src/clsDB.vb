@@ -107,12 +107,12 @@ Friend Class clsDB
             If strName = "" Then Continue For
             strPath = DataPath & "\" & strName
             Handle = PFXClib.pfxclibn.PclAllocFile(0)
-            If Handle = -1 Then
+            If Handle = PFXClib.pfxclibn.ERROR Then
                 ErrMsg = "Error Allocating PFX Handle for " & strPath
-            ElseIf PFXClib.pfxclibn.PclOpen(Handle, strPath, 0) <> 0 Then
+            ElseIf PFXClib.pfxclibn.PclOpen(Handle, strPath, 0) <> PFXClib.pfxclibn.OK Then
                 PFXClib.pfxclibn.PclFreeFile(Handle)
                 ErrMsg = "Error Opening PFX File:" & strPath
-            ElseIf PFXClib.pfxclibn.PclLock(Handle) <> 0 Then
+            ElseIf PFXClib.pfxclibn.PclLock(Handle) <> PFXClib.pfxclibn.OK Then
                 PFXClib.pfxclibn.PclClose(Handle)
                 PFXClib.pfxclibn.PclFreeFile(Handle)
                 ErrMsg = "Error locking PFX File:" & strPath
@@ -135,7 +135,7 @@ Friend Class clsDB
             If strName = "" OrElse Not mLocks.TryGetValue(strName, Handle) Then Continue For
             mLocks.Remove(strName)
             ' Or, not OrElse: the file is closed and freed even when a step before fails
-            If PFXClib.pfxclibn.PclUnlock(Handle) <> 0 Or PFXClib.pfxclibn.PclClose(Handle) <> 0 Or PFXClib.pfxclibn.PclFreeFile(Handle) <> 0 Then
+            If PFXClib.pfxclibn.PclUnlock(Handle) <> PFXClib.pfxclibn.OK Or PFXClib.pfxclibn.PclClose(Handle) <> PFXClib.pfxclibn.OK Or PFXClib.pfxclibn.PclFreeFile(Handle) <> PFXClib.pfxclibn.OK Then
                 PFXUnlockTables = False
                 ErrMsg = "Error unlocking PFX File:" & strName
             End If
