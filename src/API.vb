@@ -1215,7 +1215,7 @@ Public Class API
             strPSQL = Left(mDB.PsqlServerVersion, 5)
             VerPSQL = New Version(strPSQL)
             ' current MIN = "< V11" required
-            If VerPSQL.CompareTo(PVSMINVerion) < 0 Then
+            If VerPSQL.CompareTo(PVSMINVersion) < 0 Then
                 pvCheckPVSVersion = CallReturn.RES_FAILED
                 strErr = "Installed Pervasive engine Version not supported, current installed : " & mDB.PsqlServerVersion
             Else
@@ -1247,8 +1247,8 @@ Public Class API
 
                 CurrentTORVILIOVer = New Version(strTORVILIO_VER_DB)
 
-                If CurrentTORVILIOVer.CompareTo(DRSMINVerion) < 0 Then
-                    ' DRSMINVerion is "8.20000", which parses as major 8, minor 20000. Minor
+                If CurrentTORVILIOVer.CompareTo(DRSMINVersion) < 0 Then
+                    ' DRSMINVersion is "8.20000", which parses as major 8, minor 20000. Minor
                     ' numbers compare as integers, so a stored "8.3" counts as older than the
                     ' minimum and "8.20001" as newer.
                     pvCheckTORVILIOVersion = CallReturn.RES_FAILED
@@ -1372,7 +1372,7 @@ Public Class API
                     mTORVILIOState = TORVILIOStateValues.RequestDisconnect
                 Case Else ' all  other status fall here 
                     ' get current busday
-                    mTORVILIOBusinessDay = pvGetCurrentBusnissDay()
+                    mTORVILIOBusinessDay = pvGetCurrentBusinessDay()
 
                     If pvGetDayCloseState(CurrentDayClose, strErr) <> CallReturn.RES_OK Then
                         Err.Raise(CallReturn.RES_FAILED, , "(pvGetDayCloseState) failed" & strErr)
@@ -1407,7 +1407,7 @@ Public Class API
     ''' <returns></returns>
     Private Function pvGetTORVILIOMaintenanceStatus(ByRef CurrentMode As TORVILIOMaintValues, ByRef strErr As String) As CallReturn
         Dim strSP As String = ""
-        Dim lngVal As Integer
+        Dim intVal As Integer
 
         Try
             ' Defaults to Normal, so a missing sysparam means no maintenance rather than an error.
@@ -1430,13 +1430,13 @@ Public Class API
                         ' IsNumeric also accepts decimals, so CInt rounds them: "10.6" becomes 11
                         ' and means maintenance mode. A number beyond Integer range makes CInt
                         ' throw, and the call returns RES_FAILED.
-                        lngVal = CInt(strSP)
-                        If lngVal <= 0 Then
+                        intVal = CInt(strSP)
+                        If intVal <= 0 Then
                             Return CallReturn.RES_OK
-                        ElseIf lngVal >= 11 Then
+                        ElseIf intVal >= 11 Then
                             CurrentMode = TORVILIOMaintValues.InMaintMode
                             Return CallReturn.RES_OK
-                        ElseIf lngVal <= 10 Then
+                        ElseIf intVal <= 10 Then
                             CurrentMode = TORVILIOMaintValues.MaintRequest
                             Return CallReturn.RES_OK
                         End If
@@ -1455,11 +1455,11 @@ Public Class API
     ''' Picks the latest OPEN busdate in the table
     ''' </summary>
     ''' <returns></returns>
-    Private Function pvGetCurrentBusnissDay() As DateTime
+    Private Function pvGetCurrentBusinessDay() As DateTime
 
         Dim dbReader As PsqlDataReader = Nothing
 
-        pvGetCurrentBusnissDay = Now()
+        pvGetCurrentBusinessDay = Now()
 
         ' The business day is the latest open BusDate within seven days either side of today's
         ' date. With no such row, Now() is kept and its date is used for the day-close and
@@ -1469,7 +1469,7 @@ Public Class API
             If dbReader.HasRows = True Then
                 If dbReader.Read = True Then
                     If dbReader("BusDate").ToString <> Nothing Then
-                        pvGetCurrentBusnissDay = dbReader("BusDate")
+                        pvGetCurrentBusinessDay = dbReader("BusDate")
                     End If
                 End If
             End If
@@ -1587,15 +1587,15 @@ Public Class API
     Private Function pvValidChars(ByVal strValue As String, ByVal strCharSet As String, ByRef strErr As String) As Boolean
 
         Dim CurChar As String
-        Dim lngLen As Integer
+        Dim intLen As Integer
         Dim X As Integer
 
         Try
 
-            lngLen = Len(strValue)
+            intLen = Len(strValue)
             ' Each character must occur in strCharSet, and the first one that does not is named in
             ' strErr. An empty value has no characters and passes.
-            For X = 1 To lngLen
+            For X = 1 To intLen
                 CurChar = Mid$(strValue, X, 1)
                 If InStr(strCharSet, CurChar) = 0 Then
                     Err.Raise(CallReturn.RES_FAILED, , "Char '" & CurChar & "' is invalid for this field ")
@@ -1621,23 +1621,23 @@ Public Class API
     ByVal MaxLen As Integer, _
     ByRef strErr As String) As Boolean
 
-        Dim lngLen As Integer
-        lngLen = Len(strField)
+        Dim intLen As Integer
+        intLen = Len(strField)
         ' A zero length skips the MinLen test, so whether an empty value passes is decided by
         ' blnAllowNull alone. For example, MinLen 1 with blnAllowNull True still accepts "". Only
         ' non-empty values get the length range check.
-        If lngLen = 0 Then
+        If intLen = 0 Then
             If blnAllowNull = False Then
                 pvValidateField = False
                 strErr = "Null Value not allowed"
                 Exit Function
             End If
         Else
-            If lngLen < MinLen Then
+            If intLen < MinLen Then
                 pvValidateField = False
                 strErr = "len can not be shorter than " & MinLen.ToString
                 Exit Function
-            ElseIf lngLen > MaxLen Then
+            ElseIf intLen > MaxLen Then
                 pvValidateField = False
                 strErr = "len can not be longer than " & MaxLen.ToString
                 Exit Function
@@ -1981,7 +1981,7 @@ Public Class API
     ''' </summary>
     Private Function pvDBCreateBuy( _
     ByVal strCustCode As String, _
-    ByVal intgUserID As Integer, _
+    ByVal intUserID As Integer, _
     ByVal intRegID As Integer, _
     ByVal strRefCode As String, _
     ByRef intNewTransID As Integer, _
@@ -2011,10 +2011,10 @@ Public Class API
                     ' OpenDay and ActionDay take the business day, while Created and Modified take
                     ' the wall clock. InUse 0 and status ACTIVE are what pvValidateTransIDToVoid
                     ' later requires for a void.
-                    Sql(0) = "INSERT INTO tblTOpenHeaders (InUse,TransID,TransClass,TransStatus,OpenDay,ActionDay,Created,CreatedBy,Modified,ModifiedBy,CreatorType,LocationType,LocationID,LedgerType,LedgerRefID,EntityType,EntityXRefType,EntityXRefCode,XRefType,XRefCode) VALUES ( 0," & intNewTransID & ",'BUY','ACTIVE','" & mTORVILIOBusinessDay.ToString("yyyy-MM-dd") & "','" & mTORVILIOBusinessDay.ToString("yyyy-MM-dd") & "','" & NowDate & "'," & intgUserID.ToString & ",'" & NowDate & "'," & intgUserID.ToString & ",'STORE','REGISTER'," & intRegID.ToString & ",'REGISTER'," & intRegID.ToString & ",'CUSTOMER','CODE','" & strCustCode & "','" & mstrCompanyName & "','" & Replace(strRefCode, "'", "''") & "')"
+                    Sql(0) = "INSERT INTO tblTOpenHeaders (InUse,TransID,TransClass,TransStatus,OpenDay,ActionDay,Created,CreatedBy,Modified,ModifiedBy,CreatorType,LocationType,LocationID,LedgerType,LedgerRefID,EntityType,EntityXRefType,EntityXRefCode,XRefType,XRefCode) VALUES ( 0," & intNewTransID & ",'BUY','ACTIVE','" & mTORVILIOBusinessDay.ToString("yyyy-MM-dd") & "','" & mTORVILIOBusinessDay.ToString("yyyy-MM-dd") & "','" & NowDate & "'," & intUserID.ToString & ",'" & NowDate & "'," & intUserID.ToString & ",'STORE','REGISTER'," & intRegID.ToString & ",'REGISTER'," & intRegID.ToString & ",'CUSTOMER','CODE','" & strCustCode & "','" & mstrCompanyName & "','" & Replace(strRefCode, "'", "''") & "')"
                     ' A new buy's header audits start at order 1, and pvGetNextAuditOrder
                     ' continues from there.
-                    Sql(1) = "INSERT INTO tblTOpenAudits (AttachMode,TransID,AuditOrder,Created,CreatedBy,LocationType,LocationID,AuditType) VALUES ('HEADER'," & intNewTransID & "," & 1 & ",'" & NowDate & "'," & intgUserID.ToString & ",'REGISTER'," & intRegID.ToString & ",'SAVED')"
+                    Sql(1) = "INSERT INTO tblTOpenAudits (AttachMode,TransID,AuditOrder,Created,CreatedBy,LocationType,LocationID,AuditType) VALUES ('HEADER'," & intNewTransID & "," & 1 & ",'" & NowDate & "'," & intUserID.ToString & ",'REGISTER'," & intRegID.ToString & ",'SAVED')"
                     Sql(2) = pvGetSysTrackSQL("DRSAPI\" & mstrCompanyName & "\CreatBuy")
 
                     ' All three statements go to ExecuteSQL in one call. Sql(2) is an empty string
@@ -2179,11 +2179,11 @@ Public Class API
     '''   as the GNDL# or VOXID # are considered good, etc & not worth updating their attached customers.
     ''' </summary>
     ''' <param name="strCustID">Customer code attached</param>
-    ''' <param name="intMinDLLengh">some minimum length after which any GNDL# length value indicated a VALID DL#, was NEVER established</param>
+    ''' <param name="intMinDLLength">some minimum length after which any GNDL# length value indicated a VALID DL#, was NEVER established</param>
     ''' <param name="strErr">Error message returned on fail</param>
     ''' <returns>RES_OK - if attached ID information is not found or can-not-be-found
     ''' RES_CUST_CANT_UPDATE if attached / or deleted (not distinguished) RES_FAILED - Ahh network or owl data error</returns>
-    Private Function pvCheckForID(ByVal strCustID As String, ByVal intMinDLLengh As Integer, ByRef strErr As String) As CallReturn
+    Private Function pvCheckForID(ByVal strCustID As String, ByVal intMinDLLength As Integer, ByRef strErr As String) As CallReturn
         Dim Handle As Integer = PFXClib.pfxclibn.ERROR, Res As Integer
         Dim FName As String = "GNDL#"
         Dim strDLData As New System.Text.StringBuilder(21) ' room for the whole field before the call, as pfxclibn asks
@@ -2237,10 +2237,10 @@ Public Class API
                     If Res <> PFXClib.pfxclibn.OK Then
                         Err.Raise(CallReturn.RES_FAILED, , "Error getting field (DL#) value:" & mDB.DataPath & "\" & FName & " -PFX Error Code:" & Res.ToString)
                     End If
-                    ' Padding is trimmed first. With intMinDLLengh 3, a stored "AB" returns RES_OK
+                    ' Padding is trimmed first. With intMinDLLength 3, a stored "AB" returns RES_OK
                     ' and "A12" returns RES_CUST_CANT_UPDATE.
                     strDL = strDLData.ToString.Trim
-                    If Len(strDL) >= intMinDLLengh Then
+                    If Len(strDL) >= intMinDLLength Then
                         pvCheckForID = CallReturn.RES_CUST_CANT_UPDATE
                     Else
                         pvCheckForID = CallReturn.RES_OK
@@ -2526,9 +2526,9 @@ Public Class API
     ''' <summary>
     ''' Parsed once per instance from TORVILIO_VER_MIN.
     ''' </summary>
-    Private DRSMINVerion As New Version(TORVILIO_VER_MIN)
+    Private DRSMINVersion As New Version(TORVILIO_VER_MIN)
     Private Const PVS_VER_MIN As String = "11.00"
-    Private PVSMINVerion As New Version(PVS_VER_MIN)
+    Private PVSMINVersion As New Version(PVS_VER_MIN)
 
     Private mTORVILIOBusinessDay As Date
 
@@ -2554,8 +2554,8 @@ Public Class API
     Private Const DL_MIN_LEN As Integer = 3
 
     'txt file used for logging
-    Private Const LOGGIN_FILE_NAME As String = "DRSAPI.LOG"
-    Private mAppLogger As New clsLogger(LOGGIN_FILE_NAME, LogLevel.DefaultMode)
+    Private Const LOG_FILE_NAME As String = "DRSAPI.LOG"
+    Private mAppLogger As New clsLogger(LOG_FILE_NAME, LogLevel.DefaultMode)
 
 
 #End Region
