@@ -272,45 +272,45 @@ Public Class API
         Get
             Dim LRes As CallReturn
             ' a copy, so that reading the text leaves the stored detail as it is
-            Dim mstrLastErrorExtraDesc As String = Me.mstrLastErrorExtraDesc
+            Dim strExtraDesc As String = mstrLastErrorExtraDesc
 
             ' this is version 2, the "older" version printed out a message for each error
             ' this proc allows for better use of the passed in LastErrorExtraDesc 
 
-            If mstrLastErrorExtraDesc <> "" Then mstrLastErrorExtraDesc = " (" & mstrLastErrorExtraDesc & ")"
+            If strExtraDesc <> "" Then strExtraDesc = " (" & strExtraDesc & ")"
             LRes = mLastError
 
             ' The fixed text for the code is followed by any extra detail in parentheses. For
             ' example, RES_BAD_USER with the detail "User disabled" reads "User ID doesn't exist,
             ' or is deleted or disabled (User disabled)".
-            If LRes = CallReturn.RES_OK Then : Return ERR_OK & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_NOT_INITIALIZED Then : Return ERR_NOT_INITIALIZED & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_BAD_ACTIVATION_CODE Then : Return ERR_BAD_ACTIVATION_CODE & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_BAD_DB_CONNECTION Then : Return ERR_BAD_DB_CONNECTION & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_BAD_REGISTER Then : Return ERR_BAD_REGISTER & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_REGISTER_NOT_OPEN Then : Return ERR_REGISTER_NOT_OPEN & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_DAY_IS_CLOSED Then : Return ERR_DAY_IS_CLOSED & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_BAD_USER Then : Return ERR_BAD_USER & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_USER_NOT_AVAILABLE Then : Return ERR_USER_NOT_AVAILABLE & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_BAD_TRANSID Then : Return ERR_BAD_TRANSID & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_NO_TRANSID Then : Return ERR_NO_TRANSID & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_NOTALLOWED_TRANSID Then : Return ERR_NOTALLOWED_TRANSID & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_USED_TRANSID Then : Return ERR_USED_TRANSID & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_VOIDED_TRANSID Then : Return ERR_VOIDED_TRANSID & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_BAD_CUSTOMER Then : Return ERR_BAD_CUSTOMER & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_DUP_CUSTOMER Then : Return ERR_DUP_CUSTOMER & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_NO_CUSTOMER Then : Return ERR_NO_CUSTOMER & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_CUST_BAD_DATA Then : Return ERR_CUST_BAD_DATA & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_CUST_CANT_UPDATE Then : Return ERR_CUST_CANT_UPDATE & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_BAD_REFCODE Then : Return ERR_BAD_REFCODE & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_DUP_REFCODE Then : Return ERR_DUP_REFCODE & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_NOT_FOUND_REFCODE Then : Return ERR_NOT_FOUND_REFCODE & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_TORVILIO_MAINT_REQUESTED Then : Return ERR_TORVILIO_MAINT_REQUESTED & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_TORVILIO_UNAVAILABLE Then : Return ERR_TORVILIO_UNAVAILABLE & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_NOT_IMPLEMENTED Then : Return ERR_NOT_IMPLEMENTED & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_LOCKING_FAILED Then : Return ERR_LOCKING_FAILED & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_TRANSACTION_FAILED Then : Return ERR_TRANSACTION_FAILED & mstrLastErrorExtraDesc
-            ElseIf LRes = CallReturn.RES_FAILED Then : Return ERR_FAILED & mstrLastErrorExtraDesc
+            If LRes = CallReturn.RES_OK Then : Return ERR_OK & strExtraDesc
+            ElseIf LRes = CallReturn.RES_NOT_INITIALIZED Then : Return ERR_NOT_INITIALIZED & strExtraDesc
+            ElseIf LRes = CallReturn.RES_BAD_ACTIVATION_CODE Then : Return ERR_BAD_ACTIVATION_CODE & strExtraDesc
+            ElseIf LRes = CallReturn.RES_BAD_DB_CONNECTION Then : Return ERR_BAD_DB_CONNECTION & strExtraDesc
+            ElseIf LRes = CallReturn.RES_BAD_REGISTER Then : Return ERR_BAD_REGISTER & strExtraDesc
+            ElseIf LRes = CallReturn.RES_REGISTER_NOT_OPEN Then : Return ERR_REGISTER_NOT_OPEN & strExtraDesc
+            ElseIf LRes = CallReturn.RES_DAY_IS_CLOSED Then : Return ERR_DAY_IS_CLOSED & strExtraDesc
+            ElseIf LRes = CallReturn.RES_BAD_USER Then : Return ERR_BAD_USER & strExtraDesc
+            ElseIf LRes = CallReturn.RES_USER_NOT_AVAILABLE Then : Return ERR_USER_NOT_AVAILABLE & strExtraDesc
+            ElseIf LRes = CallReturn.RES_BAD_TRANSID Then : Return ERR_BAD_TRANSID & strExtraDesc
+            ElseIf LRes = CallReturn.RES_NO_TRANSID Then : Return ERR_NO_TRANSID & strExtraDesc
+            ElseIf LRes = CallReturn.RES_NOTALLOWED_TRANSID Then : Return ERR_NOTALLOWED_TRANSID & strExtraDesc
+            ElseIf LRes = CallReturn.RES_USED_TRANSID Then : Return ERR_USED_TRANSID & strExtraDesc
+            ElseIf LRes = CallReturn.RES_VOIDED_TRANSID Then : Return ERR_VOIDED_TRANSID & strExtraDesc
+            ElseIf LRes = CallReturn.RES_BAD_CUSTOMER Then : Return ERR_BAD_CUSTOMER & strExtraDesc
+            ElseIf LRes = CallReturn.RES_DUP_CUSTOMER Then : Return ERR_DUP_CUSTOMER & strExtraDesc
+            ElseIf LRes = CallReturn.RES_NO_CUSTOMER Then : Return ERR_NO_CUSTOMER & strExtraDesc
+            ElseIf LRes = CallReturn.RES_CUST_BAD_DATA Then : Return ERR_CUST_BAD_DATA & strExtraDesc
+            ElseIf LRes = CallReturn.RES_CUST_CANT_UPDATE Then : Return ERR_CUST_CANT_UPDATE & strExtraDesc
+            ElseIf LRes = CallReturn.RES_BAD_REFCODE Then : Return ERR_BAD_REFCODE & strExtraDesc
+            ElseIf LRes = CallReturn.RES_DUP_REFCODE Then : Return ERR_DUP_REFCODE & strExtraDesc
+            ElseIf LRes = CallReturn.RES_NOT_FOUND_REFCODE Then : Return ERR_NOT_FOUND_REFCODE & strExtraDesc
+            ElseIf LRes = CallReturn.RES_TORVILIO_MAINT_REQUESTED Then : Return ERR_TORVILIO_MAINT_REQUESTED & strExtraDesc
+            ElseIf LRes = CallReturn.RES_TORVILIO_UNAVAILABLE Then : Return ERR_TORVILIO_UNAVAILABLE & strExtraDesc
+            ElseIf LRes = CallReturn.RES_NOT_IMPLEMENTED Then : Return ERR_NOT_IMPLEMENTED & strExtraDesc
+            ElseIf LRes = CallReturn.RES_LOCKING_FAILED Then : Return ERR_LOCKING_FAILED & strExtraDesc
+            ElseIf LRes = CallReturn.RES_TRANSACTION_FAILED Then : Return ERR_TRANSACTION_FAILED & strExtraDesc
+            ElseIf LRes = CallReturn.RES_FAILED Then : Return ERR_FAILED & strExtraDesc
             Else : Return "***INVALID ERROR CODE"
             End If
 

@@ -108,7 +108,7 @@ Friend Class ClassSysParms
         calledBy = "(ClassSysParms.SetValue)"
         MyRdr = Nothing
         ' ModifiedBy is written unquoted as "0", the numeric value of call_Success.
-        curUser = CStr(CInt(SysParamCallReturn.call_Success))
+        curUser = CStr(SysParamCallReturn.call_Success)
         ' FFF drops trailing zeros, so 250 ms is written as ".25" rather than ".250".
         nowString = Now().ToString("yyyy-MM-dd HH:mm:ss.FFF")
 
@@ -184,7 +184,7 @@ Friend Class ClassSysParms
         Dim currentValue As String = ""
 
         calledBy = "(ClassSysParms.AddUpdateParam)"
-        curUser = CStr(CInt(SysParamCallReturn.call_Success))
+        curUser = CStr(SysParamCallReturn.call_Success)
         nowString = Now().ToString("yyyy-MM-dd HH:mm:ss.FFF")
 
         strName = UCase(strName)
@@ -379,7 +379,7 @@ Friend Class ClassSysParms
         calledBy = "(ClassSysParms.GetNextCounter)"
         strParamName = UCase(strParamName)
         currentValue = ""
-        curUser = CStr(CInt(SysParamCallReturn.call_Success))
+        curUser = CStr(SysParamCallReturn.call_Success)
         nowString = Now().ToString("yyyy-MM-dd HH:mm:ss.FFF")
         ErrMsg = ""
         ' Every path that does not reach a successful UPDATE keeps this result. A non-numeric
@@ -395,7 +395,7 @@ Friend Class ClassSysParms
             If GetValue(strParamName, currentValue) = SysParamResults.OK Then
                 If IsNumeric(currentValue) Then
                     ' For example, a stored "41" gives intNextValue 42, and "42" is written back.
-                    intCurrentValue = CInt(CLng(currentValue)) ' get loong int..
+                    intCurrentValue = CInt(currentValue)
                     ' intNextValue is assigned before the UPDATE runs. If the UPDATE fails, the
                     ' caller still receives a number that was never stored.
                     intNextValue = intCurrentValue + 1
