@@ -106,10 +106,7 @@ Friend Class pfxclibn
     ' MARK 4 Definitions
     Public Const FV_MARK_4_COMP As Integer = FV_MARK_4 Or FV_RLE  '20
     Public Const FV_MARK_4_VLR As Integer = FV_MARK_4 Or FV_VLR   '36
-    ''' <summary>
-    ''' The 16 here is the FV_RLE value, giving the compressed form of FV_MARK_4_VLR: 36 Or 16 = 52.
-    ''' </summary>
-    Public Const FV_MARK_4_CVLR As Integer = FV_MARK_4_VLR Or 16  '52
+    Public Const FV_MARK_4_CVLR As Integer = FV_MARK_4_VLR Or FV_RLE  '52
 
     ' Index values
     Public Const IND_ONLINE As Integer = 0
